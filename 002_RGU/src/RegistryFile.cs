@@ -76,6 +76,32 @@ class RegistryFile
         textReader.Close();
     }
 
+    /// <summary>
+    /// Writes the entries as a REGEDIT4 text file in UTF-16, as OpenFile assumes: the values under
+    /// the empty key first, then each key as [key] followed by its name=data lines.
+    /// </summary>
+    public void SaveFile(string fileName)
+    {
+        FileName = fileName;
+        string lastKey = string.Empty;
+
+        using (System.IO.StreamWriter writer = new System.IO.StreamWriter(FileName, false, System.Text.Encoding.Unicode))
+        {
+            writer.NewLine = "\r\n";
+            writer.WriteLine("REGEDIT4");
+            foreach (KeyValuePair<Entry, string> entry in Entries)
+            {
+                if (entry.Key.Key != lastKey)
+                {
+                    lastKey = entry.Key.Key;
+                    writer.WriteLine();
+                    writer.WriteLine("[" + lastKey + "]");
+                }
+                writer.WriteLine(entry.Key.Name + "=" + entry.Value);
+            }
+        }
+    }
+
     public void FileError(int line, string msg)
     {
     }

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Windows.Forms;
 
 namespace RGU
@@ -293,6 +294,31 @@ namespace RGU
             return treeNodeCollection.Add(key).Nodes;
         }
 
+        /// <summary>
+        /// Refills the tree from the file: each key path is split on '\' into nested nodes, and under
+        /// it one node per value shows its file line (name=data), with its Entry as the Tag. While
+        /// HideIdentical is checked, the entries that the other file holds with the same data are
+        /// left out.
+        /// </summary>
+        private void PopulateTreeView(TreeView treeView, RegistryFile registryFile)
+        {
+            RegistryFile other = registryFile == Left ? Right : Left;
+            string otherData;
+
+            treeView.BeginUpdate();
+            treeView.Nodes.Clear();
+            foreach (KeyValuePair<Entry, string> entry in registryFile.Entries)
+            {
+                if (HideIdentical.Checked && other.Entries.TryGetValue(entry.Key, out otherData) && otherData == entry.Value)
+                    continue;
+                TreeNodeCollection nodes = treeView.Nodes;
+                foreach (string key in entry.Key.Key.Split(new char[] { '\\' }, StringSplitOptions.RemoveEmptyEntries))
+                    nodes = GetNodeCollection(nodes, key);
+                nodes.Add(entry.Key.Name + "=" + entry.Value).Tag = entry.Key;
+            }
+            treeView.EndUpdate();
+        }
+
         private void SaveButton_Click(object sender, System.EventArgs e)
         {
             RegistryFile registryFile;
@@ -329,12 +355,13 @@ namespace RGU
         {
             if (Left.FileName != null && Right.FileName != null)
             {
-                if (treeViewLeft.Focused)
+                // Mono raises Enter before Focused turns true, so the sender tells which tree it is.
+                if (sender == treeViewLeft || treeViewLeft.Focused)
                 {
                     CopyToLeft.Visible = false;
                     CopyToRight.Visible = true;
                 }
-                if (treeViewRight.Focused)
+                if (sender == treeViewRight || treeViewRight.Focused)
                 {
                     CopyToLeft.Visible = true;
                     CopyToRight.Visible = false;
@@ -358,6 +385,41 @@ namespace RGU
             PopulateTreeView(treeViewRight, Right);
         }
 
+        private void CopyToLeft_Click(object sender, System.EventArgs e)
+        {
+            CopySelected(treeViewRight, Right, Left);
+        }
+
+        private void CopyToRight_Click(object sender, System.EventArgs e)
+        {
+            CopySelected(treeViewLeft, Left, Right);
+        }
+
+        /// <summary>
+        /// A selected value node copies its entry; a selected key node copies every entry at or
+        /// under its key. An entry with the same key and name is overwritten.
+        /// </summary>
+        private void CopySelected(TreeView treeView, RegistryFile from, RegistryFile to)
+        {
+            TreeNode node = treeView.SelectedNode;
+
+            if (node == null)
+                return;
+            if (node.Tag != null)
+            {
+                to.Entries[(Entry)node.Tag] = from.Entries[(Entry)node.Tag];
+            }
+            else
+            {
+                foreach (KeyValuePair<Entry, string> entry in from.Entries)
+                {
+                    if (entry.Key.Key == node.FullPath || entry.Key.Key.StartsWith(node.FullPath + "\\"))
+                        to.Entries[entry.Key] = entry.Value;
+                }
+            }
+            HideIdentical_Changed(null, null);
+        }
+
         private void treeView_BeforeLabelEdit(object sender, NodeLabelEditEventArgs e)
         {
             // Only nodes that carry a Tag can be renamed.
@@ -365,6 +427,26 @@ namespace RGU
             {
                 e.CancelEdit = true;
             }
+        }
+
+        /// <summary>
+        /// The new label is read as a file line (name=data) under the entry's key and replaces the
+        /// edited entry. A cancelled edit leaves the label null and changes nothing.
+        /// </summary>
+        private void treeView_AfterLabelEdit(object sender, NodeLabelEditEventArgs e)
+        {
+            if (e.Label == null)
+                return;
+
+            RegistryFile registryFile = sender == treeViewLeft ? Left : Right;
+            Entry entry = (Entry)e.Node.Tag;
+            string key = entry.Key;
+            string line = e.Label.Trim();
+
+            registryFile.Entries.Remove(entry);
+            registryFile.Add(line, ref key, null);
+            entry.Name = line.Substring(0, line.IndexOf("="));
+            e.Node.Tag = entry;
         }
 
         protected override void Dispose([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool flag)
