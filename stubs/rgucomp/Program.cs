@@ -1,0 +1,29 @@
+// Stand-in for rgucomp.exe, the Windows CE registry compiler, which can't be had here. It takes
+// -o FILE and -nologo. The hive FILE is, for this stand-in, registry text in the form of a .rgu
+// (UTF-16, or any encoding with a byte order mark); its registry lines are written to standard
+// output without the REGEDIT4 header.
+using System;
+using System.IO;
+
+static class Program
+{
+    static int Main(string[] args)
+    {
+        int i = Array.IndexOf(args, "-o");
+
+        if (i < 0 || i + 1 >= args.Length)
+        {
+            Console.Error.WriteLine("usage: rgucomp -o FILE [-nologo]");
+            return 1;
+        }
+        using (StreamReader reader = new StreamReader(args[i + 1], System.Text.Encoding.Unicode, true))
+        {
+            for (string line = reader.ReadLine(); line != null; line = reader.ReadLine())
+            {
+                if (line.Trim() != "REGEDIT4")
+                    Console.WriteLine(line);
+            }
+        }
+        return 0;
+    }
+}
