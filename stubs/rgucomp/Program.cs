@@ -7,16 +7,11 @@ using System.IO;
 
 static class Program
 {
-    static int Main(string[] args)
+    static void Main(string[] args)
     {
-        int i = Array.IndexOf(args, "-o");
+        string fileName = args[Array.IndexOf(args, "-o") + 1];
 
-        if (i < 0 || i + 1 >= args.Length)
-        {
-            Console.Error.WriteLine("usage: rgucomp -o FILE [-nologo]");
-            return 1;
-        }
-        using (StreamReader reader = new StreamReader(args[i + 1], System.Text.Encoding.Unicode, true))
+        using (StreamReader reader = new StreamReader(fileName, System.Text.Encoding.Unicode, true))
         {
             for (string line = reader.ReadLine(); line != null; line = reader.ReadLine())
             {
@@ -24,6 +19,5 @@ static class Program
                     Console.WriteLine(line);
             }
         }
-        return 0;
     }
 }
