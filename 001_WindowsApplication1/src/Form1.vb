@@ -92,7 +92,7 @@ Public Class Form1
                     cdati = cdati.Replace("[", "")
                     cdati = cdati.Replace("]", "")
 
-                    frasetrans = ("<characteristic type=" + cvirgv + cdati + cvirgv + " translation=" + cvirgv + "filesystem" + cvirgv + ">")
+                    frasetrans = ("<characteristic type=" + cvirgv + System.Security.SecurityElement.Escape(cdati) + cvirgv + " translation=" + cvirgv + "filesystem" + cvirgv + ">")
                     frasetrans = "      " + frasetrans
 
                     'chiudo sezione se sono alla prossima
@@ -139,8 +139,8 @@ Public Class Form1
                             chiaro = chiaro.Replace("hex:", "")
 
                             ' A hex value that ends in a backslash continues on the next lines,
-                            ' which are read here until one does not end in a backslash.
-                            While chiaro.EndsWith("\")
+                            ' which are read here until one does not end in a backslash or the file ends.
+                            While chiaro.EndsWith("\") AndAlso mydatargu.Peek <> -1
 
 
                                 cdati = mydatargu.ReadLine()
@@ -158,7 +158,7 @@ Public Class Form1
                     End Select
                     ' Doubled backslashes in the value are unescaped to a single one.
                     chiaro = chiaro.Replace("\\", "\")
-                    frasetrans = ("<parm name=" + cvirgv + chiaro2 + cvirgv + " datatype=" + cvirgv + tipoval + cvirgv + " value=" + cvirgv + chiaro + cvirgv + "/>")
+                    frasetrans = ("<parm name=" + cvirgv + System.Security.SecurityElement.Escape(chiaro2) + cvirgv + " datatype=" + cvirgv + tipoval + cvirgv + " value=" + cvirgv + System.Security.SecurityElement.Escape(chiaro) + cvirgv + "/>")
                     tiraco = True
                     frasetrans = "         " + frasetrans
                     mywriter.WriteLine(frasetrans)
@@ -169,7 +169,9 @@ Public Class Form1
         End While
 
         ' This closes the last section opened by a key line.
-        mywriter.WriteLine("      </characteristic>")
+        If tiraco Then
+            mywriter.WriteLine("      </characteristic>")
+        End If
         mywriter.WriteLine("   </characteristic>")
         mywriter.WriteLine("</wap-provisioningdoc>")
 

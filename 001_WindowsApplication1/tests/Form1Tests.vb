@@ -40,10 +40,13 @@ Public Class Form1Tests
     <Fact>
     Public Sub TranslateWritesTheProvxmlBesideTheFile()
         Dim rgu As String = TempFile("a.rgu", "REGEDIT4" & vbCrLf & "[HKEY_LOCAL_MACHINE\Software\A]" & vbCrLf & """Name""=""Value""" & vbCrLf)
+        Dim noKey As String = TempFile("nokey.rgu", "REGEDIT4" & vbCrLf)
         Using form As New Form1()
             form.Show()
             Assert.Equal(1, Translate(form, rgu))
+            Translate(form, noKey)
         End Using
+        Assert.Equal({"   <characteristic type=""Registry"">", "   </characteristic>"}, File.ReadAllLines(noKey & ".provxml").Skip(2).Take(2))
         Assert.Equal({"<wap-provisioningdoc>",
                       "<!-- *** COMMENTO *** -->",
                       "   <characteristic type=""Registry"">",
@@ -64,8 +67,9 @@ Public Class Form1Tests
             """Data""=hex:01,02,\",
             "    03,\",
             "    04",
-            "[HKEY_CLASSES_ROOT\Two]",
-            """List""=multi_sz:a&#xF000;b"}))
+            "[HKEY_CLASSES_ROOT\Two&Three]",
+            """List""=multi_sz:a&#xF000;b",
+            """<A>""=""x&y"""}))
         Using form As New Form1()
             form.Show()
             Translate(form, reg)
@@ -75,8 +79,9 @@ Public Class Form1Tests
                       "         <parm name=""Count"" datatype=""integer"" value=""26""/>",
                       "         <parm name=""Data"" datatype=""binary"" value=""01,02,03,04""/>",
                       "      </characteristic>",
-                      "      <characteristic type=""HKCR\Two"" translation=""filesystem"">",
+                      "      <characteristic type=""HKCR\Two&amp;Three"" translation=""filesystem"">",
                       "         <parm name=""List"" datatype=""multiplestring"" value=""a,b""/>",
+                      "         <parm name=""&lt;A&gt;"" datatype=""string"" value=""x&amp;y""/>",
                       "      </characteristic>",
                       "   </characteristic>",
                       "</wap-provisioningdoc>"}, File.ReadAllLines(reg & ".provxml").Skip(3))
