@@ -30,7 +30,7 @@ class RegistryFile
             Prog = new System.Diagnostics.Process();
 
             // This variable is set only in the compiler's environment, not in this process.
-            Prog.StartInfo.EnvironmentVariables.Add("_FLATRELEASEDIR", ".");
+            Prog.StartInfo.EnvironmentVariables["_FLATRELEASEDIR"] = ".";
             Prog.StartInfo.FileName = "rgucomp.exe";
             Prog.StartInfo.Arguments = "-o \"" + FileName + "\" -nologo";
             // Redirecting output and setting environment variables both need UseShellExecute to be
@@ -52,8 +52,15 @@ class RegistryFile
             // A file without the exact header leaves Entries empty, but FileName is still set.
             if (line != "REGEDIT4")
             {
+                textReader.Close();
                 return;
             }
+        }
+
+        // Any other extension is not read, and Entries stay empty as for a file without the header.
+        else
+        {
+            return;
         }
 
         // For a hive, line is still empty here, so the compiler's first line is parsed. For text
@@ -74,6 +81,10 @@ class RegistryFile
         }
 
         textReader.Close();
+        if (Prog != null)
+        {
+            Prog.Dispose();
+        }
     }
 
     /// <summary>
@@ -117,29 +128,40 @@ class RegistryFile
             }
             else
             {
-                // A value line must contain '='. The name is everything before the first one,
-                // quotes included. So "Dll"=x:1 gives the name "Dll" and the data x:1.
+                // A value line must contain '=', and a line without one is skipped. The name is
+                // everything before the first one, quotes included. So "Dll"=x:1 gives the name
+                // "Dll" and the data x:1.
                 int i = line.IndexOf("=");
+                if (i < 0)
+                {
+                    return;
+                }
 
                 string entryName = line.Substring(0, i);
                 string data = line.Substring(i + 1);
-                // A trailing comma continues the list on the next line. Each line is trimmed, and
-                // the commas are kept.
+                // A trailing comma continues the list on the next line, until the end of the file.
+                // Each line is trimmed, and the commas are kept.
                 if (data.StartsWith("multi_sz:") && data.EndsWith(","))
                 {
                     do
                     {
-                        data += textReader.ReadLine().Trim();
+                        string next = textReader.ReadLine();
+                        if (next == null)
+                            break;
+                        data += next.Trim();
                     } while (data.EndsWith(","));
                 }
-                // A trailing backslash continues the data. It is dropped before joining, so
-                // "hex:01,\" followed by "02" gives "hex:01,02".
+                // A trailing backslash continues the data, until the end of the file. It is dropped
+                // before joining, so "hex:01,\" followed by "02" gives "hex:01,02".
                 if (data.StartsWith("hex:") && data.EndsWith("\\"))
                 {
                     do
                     {
                         data = data.Remove(data.Length - 1);
-                        data += textReader.ReadLine().Trim();
+                        string next = textReader.ReadLine();
+                        if (next == null)
+                            break;
+                        data += next.Trim();
                     } while (data.EndsWith("\\"));
                 }
 

@@ -104,6 +104,8 @@ public class Form1Tests
     {
         // Mono starts the stand-in rgucomp.exe from the working directory, where the build puts it.
         System.Environment.CurrentDirectory = System.AppDomain.CurrentDomain.BaseDirectory;
+        // As in a build shell, where the compiler's variable is already set.
+        System.Environment.SetEnvironmentVariable("_FLATRELEASEDIR", "release");
         RegistryFile hive = new RegistryFile();
         hive.OpenFile(TempFile("right.hv", RightText));
         Assert.Equal(3, hive.Entries.Count);
@@ -192,6 +194,10 @@ public class Form1Tests
 
             Call(form, "treeView_AfterLabelEdit", left, new NodeLabelEditEventArgs(node, null));
             Assert.Equal("\"left\"", Data(form, "Left", "HKEY_LOCAL_MACHINE\\Software\\A", "\"Str\""));
+            NodeLabelEditEventArgs noLine = new NodeLabelEditEventArgs(node, "no equals sign");
+            Call(form, "treeView_AfterLabelEdit", left, noLine);
+            Assert.True(noLine.CancelEdit);
+            Assert.Equal("\"left\"", Data(form, "Left", "HKEY_LOCAL_MACHINE\\Software\\A", "\"Str\""));
 
             Call(form, "treeView_AfterLabelEdit", left, new NodeLabelEditEventArgs(node, "\"New\"=\"edited\""));
             Assert.Null(Data(form, "Left", "HKEY_LOCAL_MACHINE\\Software\\A", "\"Str\""));
@@ -218,6 +224,7 @@ public class RegistryFileTests
             "   04",
             "\"M\"=multi_sz:\"last\"",
             "// a comment",
+            "a line without an equals sign",
             "[HKLM\\A]",
             "\"Z\"=\"z\"",
             "\"A\"=\"a\"" })));

@@ -431,12 +431,16 @@ namespace RGU
 
         /// <summary>
         /// The new label is read as a file line (name=data) under the entry's key and replaces the
-        /// edited entry. A cancelled edit leaves the label null and changes nothing.
+        /// edited entry. A cancelled edit leaves the label null and changes nothing, and a label
+        /// without '=' is cancelled, as it is no file line.
         /// </summary>
         private void treeView_AfterLabelEdit(object sender, NodeLabelEditEventArgs e)
         {
-            if (e.Label == null)
+            if (e.Label == null || e.Label.IndexOf("=") < 0)
+            {
+                e.CancelEdit = true;
                 return;
+            }
 
             RegistryFile registryFile = sender == treeViewLeft ? Left : Right;
             Entry entry = (Entry)e.Node.Tag;
