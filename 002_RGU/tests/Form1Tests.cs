@@ -36,8 +36,8 @@ public class Form1Tests
     static TreeView Open(Form1 form, string side, string fileName)
     {
         TreeView treeView = Get<TreeView>(form, "treeView" + side);
-        Get<RegistryFile>(form, side).OpenFile(fileName);
-        Call(form, "PopulateTreeView", treeView, Get<RegistryFile>(form, side));
+        Get<RegistryFile>(form, side + "File").OpenFile(fileName);
+        Call(form, "PopulateTreeView", treeView, Get<RegistryFile>(form, side + "File"));
         return treeView;
     }
 
@@ -66,7 +66,7 @@ public class Form1Tests
     {
         Entry entry = new Entry { Key = key, Name = name };
         string data;
-        return Get<RegistryFile>(form, side).Entries.TryGetValue(entry, out data) ? data : null;
+        return Get<RegistryFile>(form, side + "File").Entries.TryGetValue(entry, out data) ? data : null;
     }
 
     [Fact]

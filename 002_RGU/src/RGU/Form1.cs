@@ -24,8 +24,8 @@ namespace RGU
         private ToolStripButton HideIdentical;
         private System.ComponentModel.Container components;
 
-        private RegistryFile Left;
-        private RegistryFile Right;
+        private RegistryFile LeftFile;
+        private RegistryFile RightFile;
 
         /// <summary>
         /// If building the controls throws, the form is disposed before the exception leaves the
@@ -33,8 +33,8 @@ namespace RGU
         /// </summary>
         public Form1()
         {
-            Left = new RegistryFile();
-            Right = new RegistryFile();
+            LeftFile = new RegistryFile();
+            RightFile = new RegistryFile();
 
             bool initialized = false;
 
@@ -250,14 +250,14 @@ namespace RGU
             if (sender == OpenLeftButton)
             {
                 treeView = treeViewLeft;
-                registryFile = Left;
+                registryFile = LeftFile;
                 label = labelLeft;
                 button = SaveLeftButton;
             }
             else
             {
                 treeView = treeViewRight;
-                registryFile = Right;
+                registryFile = RightFile;
                 label = labelRight;
                 button = SaveRightButton;
             }
@@ -302,7 +302,7 @@ namespace RGU
         /// </summary>
         private void PopulateTreeView(TreeView treeView, RegistryFile registryFile)
         {
-            RegistryFile other = registryFile == Left ? Right : Left;
+            RegistryFile other = registryFile == LeftFile ? RightFile : LeftFile;
             string otherData;
 
             treeView.BeginUpdate();
@@ -326,12 +326,12 @@ namespace RGU
 
             if (sender == SaveLeftButton)
             {
-                registryFile = Left;
+                registryFile = LeftFile;
                 label = labelLeft;
             }
             else
             {
-                registryFile = Right;
+                registryFile = RightFile;
                 label = labelRight;
             }
 
@@ -353,7 +353,7 @@ namespace RGU
         /// </summary>
         private void treeView_Enter(object sender, System.EventArgs e)
         {
-            if (Left.FileName != null && Right.FileName != null)
+            if (LeftFile.FileName != null && RightFile.FileName != null)
             {
                 // Mono raises Enter before Focused turns true, so the sender tells which tree it is.
                 if (sender == treeViewLeft || treeViewLeft.Focused)
@@ -381,18 +381,18 @@ namespace RGU
         /// </summary>
         private void HideIdentical_Changed(object sender, System.EventArgs e)
         {
-            PopulateTreeView(treeViewLeft, Left);
-            PopulateTreeView(treeViewRight, Right);
+            PopulateTreeView(treeViewLeft, LeftFile);
+            PopulateTreeView(treeViewRight, RightFile);
         }
 
         private void CopyToLeft_Click(object sender, System.EventArgs e)
         {
-            CopySelected(treeViewRight, Right, Left);
+            CopySelected(treeViewRight, RightFile, LeftFile);
         }
 
         private void CopyToRight_Click(object sender, System.EventArgs e)
         {
-            CopySelected(treeViewLeft, Left, Right);
+            CopySelected(treeViewLeft, LeftFile, RightFile);
         }
 
         /// <summary>
@@ -442,7 +442,7 @@ namespace RGU
                 return;
             }
 
-            RegistryFile registryFile = sender == treeViewLeft ? Left : Right;
+            RegistryFile registryFile = sender == treeViewLeft ? LeftFile : RightFile;
             Entry entry = (Entry)e.Node.Tag;
             string key = entry.Key;
             string line = e.Label.Trim();
