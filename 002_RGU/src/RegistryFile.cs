@@ -165,23 +165,17 @@ class RegistryFile
                     } while (data.EndsWith("\\"));
                 }
 
-                Entry Key;
-                Key.Key = lastKey;
-                Key.Name = entryName;
+                Entry entry;
+                entry.Key = lastKey;
+                entry.Name = entryName;
                 // A repeated name under the same key keeps the last value.
-                if (Entries.ContainsKey(Key))
+                if (Entries.ContainsKey(entry))
                 {
-                    Entry Key2;
-                    Key2.Key = lastKey;
-                    Key2.Name = entryName;
-                    Entries[Key2] = data;
+                    Entries[entry] = data;
                 }
                 else
                 {
-                    Entry Key2;
-                    Key2.Key = lastKey;
-                    Key2.Name = entryName;
-                    Entries.Add(Key2, data);
+                    Entries.Add(entry, data);
                 }
             }
         }

@@ -52,12 +52,10 @@ namespace RGU
 
         private void DisposeComponents()
         {
-            System.ComponentModel.Container container = components;
-
             // components may be null here.
-            if (container == null)
+            if (components == null)
                 return;
-            container.Dispose();
+            components.Dispose();
         }
 
         private void InitializeComponent()
@@ -453,9 +451,9 @@ namespace RGU
             e.Node.Tag = entry;
         }
 
-        protected override void Dispose([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool flag)
+        protected override void Dispose(bool disposing)
         {
-            if (flag)
+            if (disposing)
                 try
                 {
                     DisposeComponents();
