@@ -14,13 +14,13 @@ Public Class Form1
             If aprirgu.FileName = "" Then
                 Exit Sub
             End If
-            Dim sostrt As String
-            sostrt = aprirgu.FileName
+            Dim nomefile As String
+            nomefile = aprirgu.FileName
             ' Mid is 1-based and LastIndexOf is 0-based, so the +2 starts just past the last
             ' backslash and keeps only the file name. For example, "C:\a\b.rgu" gives index 4, so
             ' it starts at 6 and yields "b.rgu".
-            sostrt = Mid(sostrt, sostrt.LastIndexOf("\") + 2, sostrt.Length)
-            TextBox1.Text = sostrt
+            nomefile = Mid(nomefile, nomefile.LastIndexOf("\") + 2, nomefile.Length)
+            TextBox1.Text = nomefile
         End If
 
     End Sub
@@ -62,14 +62,14 @@ Public Class Form1
         mywriter.WriteLine("   <characteristic type=" + cvirgv + "Registry" + cvirgv + ">")
 
         Dim frasetrans As String = ""   'contiene il tag di apertura di translate se valorizzato
-        Dim tiraco As Boolean = False
+        Dim sezioneaperta As Boolean = False
         Dim mydir As String = ""
 
         Dim chiaro As String = ""
         Dim chiaro2 As String
         Dim tipoval As String
         Dim cvalore As String
-        Dim huadd As Long
+        Dim numdword As Long
 
         'scansista string per string
         While mydatargu.Peek <> -1
@@ -96,13 +96,13 @@ Public Class Form1
                     frasetrans = "      " + frasetrans
 
                     'chiudo sezione se sono alla prossima
-                    If tiraco = True Then
-                        tiraco = False
+                    If sezioneaperta = True Then
+                        sezioneaperta = False
                         mywriter.WriteLine("      </characteristic>")
                     End If
 
                     mywriter.WriteLine(frasetrans)
-                    tiraco = True
+                    sezioneaperta = True
 
                 Case cvirgv 'sono all'inizio di variabili
 
@@ -130,8 +130,8 @@ Public Class Form1
                             chiaro = chiaro.Replace("dword:", "")
                             ' A dword value is hexadecimal. For example, "dword:0000001a" becomes
                             ' "&h0000001a" and is written as 26.
-                            huadd = Val("&h" + chiaro)
-                            chiaro = huadd
+                            numdword = Val("&h" + chiaro)
+                            chiaro = numdword
 
                         Case "h"
                             tipoval = "binary"
@@ -159,7 +159,7 @@ Public Class Form1
                     ' Doubled backslashes in the value are unescaped to a single one.
                     chiaro = chiaro.Replace("\\", "\")
                     frasetrans = ("<parm name=" + cvirgv + System.Security.SecurityElement.Escape(chiaro2) + cvirgv + " datatype=" + cvirgv + tipoval + cvirgv + " value=" + cvirgv + System.Security.SecurityElement.Escape(chiaro) + cvirgv + "/>")
-                    tiraco = True
+                    sezioneaperta = True
                     frasetrans = "         " + frasetrans
                     mywriter.WriteLine(frasetrans)
 
@@ -169,7 +169,7 @@ Public Class Form1
         End While
 
         ' This closes the last section opened by a key line.
-        If tiraco Then
+        If sezioneaperta Then
             mywriter.WriteLine("      </characteristic>")
         End If
         mywriter.WriteLine("   </characteristic>")
