@@ -2,8 +2,6 @@ Public Class Form1
 
     Dim miadir As String = ""
 
-    Dim acapo As Boolean = False
-
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
 
@@ -63,10 +61,8 @@ Public Class Form1
 
         Dim frasetrans As String = ""   'contiene il tag di apertura di translate se valorizzato
         Dim sezioneaperta As Boolean = False
-        Dim mydir As String = ""
 
         Dim chiaro As String = ""
-        Dim chiaro2 As String
         Dim tipoval As String
         Dim cvalore As String
         Dim numdword As Long
@@ -115,7 +111,6 @@ Public Class Form1
                     ' "Name"=dword:10 gives the name Name and leaves dword:10 as the value.
                     cgrezzo = Mid(cgrezzo, 1, cgrezzo.Length - 1)
                     cgrezzo = cgrezzo.Replace(cvirgv, "")
-                    chiaro2 = cgrezzo
                     tipoval = ""
 
                     'estarggo tipo del valore
@@ -158,7 +153,7 @@ Public Class Form1
                     End Select
                     ' Doubled backslashes in the value are unescaped to a single one.
                     chiaro = chiaro.Replace("\\", "\")
-                    frasetrans = ("<parm name=" + cvirgv + System.Security.SecurityElement.Escape(chiaro2) + cvirgv + " datatype=" + cvirgv + tipoval + cvirgv + " value=" + cvirgv + System.Security.SecurityElement.Escape(chiaro) + cvirgv + "/>")
+                    frasetrans = ("<parm name=" + cvirgv + System.Security.SecurityElement.Escape(cgrezzo) + cvirgv + " datatype=" + cvirgv + tipoval + cvirgv + " value=" + cvirgv + System.Security.SecurityElement.Escape(chiaro) + cvirgv + "/>")
                     sezioneaperta = True
                     frasetrans = "         " + frasetrans
                     mywriter.WriteLine(frasetrans)
